@@ -1,4 +1,6 @@
 Imports NetTopologySuite.Features
+Imports NetTopologySuite.Geometries
+Imports NetTopologySuite.IO.Esri
 
 Public Class ShapeToolsTests
     <Fact>

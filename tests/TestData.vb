@@ -1,4 +1,6 @@
 Friend Module TestData
+    Friend ReadOnly GeomTypes As TORTERIOGisDataSet.TORTERIOGeomTypeEnum() = {TORTERIOGisDataSet.TORTERIOGeomTypeEnum.Point, TORTERIOGisDataSet.TORTERIOGeomTypeEnum.Line, TORTERIOGisDataSet.TORTERIOGeomTypeEnum.Polygon}
+
     Friend Function newShpPath() As String
         Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath, Guid.NewGuid.ToString("N"))
         IO.Directory.CreateDirectory(folder)
@@ -16,8 +18,6 @@ Friend Module TestData
     Friend Function newSquare(Low As Double, High As Double, ParamArray Islands As TORTERIOGisGeomPolygon()) As TORTERIOGisGeomPolygon
         Return New TORTERIOGisGeomPolygon(newLine(True, Low, Low, 0, Low, High, 0, High, High, 0, High, Low, 0), Islands.ToList)
     End Function
-
-    Friend ReadOnly GeomTypes As TORTERIOGisDataSet.TORTERIOGeomTypeEnum() = {TORTERIOGisDataSet.TORTERIOGeomTypeEnum.Point, TORTERIOGisDataSet.TORTERIOGeomTypeEnum.Line, TORTERIOGisDataSet.TORTERIOGeomTypeEnum.Polygon}
 
     ''' <summary>
     ''' Two items: points (1,2) and (3,4,5); an open line and a closed square; a square with a hole
