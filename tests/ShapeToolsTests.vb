@@ -102,7 +102,7 @@ Public Class ShapeToolsTests
         Dim path As String = newShpPath()
         newDataSet(TORTERIOGisDataSet.TORTERIOGeomTypeEnum.Point).saveToFile(path, False)
         Dim lines As New TORTERIOGisDataSet("Lines", TORTERIOGisDataSet.TORTERIOGeomTypeEnum.Line)
-        Assert.Equal("Dataset is not valid", Assert.Throws(Of Exception)(Function() lines.importFromFile(path)).Message)
+        Assert.Equal("SHP-DataType does not match the GIS-Dataset", Assert.Throws(Of Exception)(Function() lines.importFromFile(path)).Message)
         Assert.Empty(lines.GISItems)
         Assert.Throws(Of Exception)(Function() lines.importFromFile(newShpPath()))
     End Sub
